@@ -176,6 +176,7 @@ Public Class HSPI
             hspi_plugin.gAPISecretKey = hspi_main.hs.GetINISetting("API", "SecretKey", , hspi_plugin.gINIFile)
             hspi_plugin.gDeviceImage = CBool(hspi_main.hs.GetINISetting("Options", "DeviceImage", CStr(hspi_plugin.gDeviceImage), hspi_plugin.gINIFile))
             hspi_plugin.gDeviceSync = CBool(hspi_main.hs.GetINISetting("Options", "DeviceSync", CStr(hspi_plugin.gDeviceSync), hspi_plugin.gINIFile))
+            hspi_plugin.gDiscoveryAddress = hspi_main.hs.GetINISetting("Options", "DiscoveryAddress", hspi_plugin.gDiscoveryAddress, hspi_plugin.gINIFile)
 
             ' initialize the plugin device array.
             ' We have to wait until this point so that hs is initialized.
@@ -604,6 +605,9 @@ Public Class HSPI
             hspi_logging.ProcessError(ex, "PostBackProc")
         End Try
         Return ret
+    End Function
+    Public Function GetPagePlugin(ByVal pageName As String, ByVal user As String, ByVal userRights As Integer, ByVal queryString As String) As String Implements IPlugInAPI.GetPagePlugin
+        Return WebConfigPage.GetPagePlugin(pageName, user, userRights, queryString, instance)
     End Function
     Public Function GenPage(ByVal link As String) As String Implements IPlugInAPI.GenPage
         'used for webpages you expose via your plugin, return HTML string for the page.....not suported in ScriptEngine or plugins.

@@ -20,6 +20,12 @@ Public Class hspi_lifx_api
 
     End Sub
 
+    ''' <summary>The messages that set a light's power and its colour, as SetIOMulti sends them.</summary>
+    Public Enum LIFXMessageTypesType
+        StateLights = LIFXPacketType.LightSetPower
+        StateColor = LIFXPacketType.LightSetColor
+    End Enum
+
     Public Function QuerySuccessCount() As UInt64
         Return Me._querySuccess
     End Function

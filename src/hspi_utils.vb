@@ -1,0 +1,37 @@
+Module hspi_utils
+
+    ''' <summary>Paths are written with backslashes; this gives them this system's separator.</summary>
+    Public Function FixPath(ByVal strPath As String) As String
+        Return strPath.Replace("\", IO.Path.DirectorySeparatorChar)
+    End Function
+
+    ''' <summary>Registers the plug-in's page with HomeSeer, which then opens it through GetPagePlugin.</summary>
+    Public Sub RegisterWebPage(ByVal link As String, ByVal linktext As String, ByVal page_title As String, ByVal Instance As String)
+        Try
+            Dim wpd As New WebPageDesc
+            wpd.link = link
+            wpd.linktext = linktext
+            wpd.page_title = page_title
+            wpd.plugInName = "UltraLighting3"
+            wpd.plugInInstance = Instance
+            hs.RegisterLink(wpd)
+        Catch ex As Exception
+            ProcessError(ex, "RegisterWebPage")
+        End Try
+    End Sub
+
+    Public Sub RegisterHelpPage(ByVal link As String, ByVal linktext As String, ByVal plugInName As String, ByVal Instance As String)
+        Try
+            Dim wpd As New WebPageDesc
+            wpd.link = link
+            wpd.linktext = linktext
+            wpd.page_title = linktext
+            wpd.plugInName = plugInName
+            wpd.plugInInstance = Instance
+            hs.RegisterHelpLink(wpd)
+        Catch ex As Exception
+            ProcessError(ex, "RegisterHelpPage")
+        End Try
+    End Sub
+
+End Module
