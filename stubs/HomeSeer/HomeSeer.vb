@@ -266,6 +266,11 @@ Module Program
         Return ti
     End Function
 
+    ''' <summary>Posted form data, in a collection that can cross to the plug-in.</summary>
+    Private Function Posted(data As String) As NameValueCollection
+        Return New NameValueCollection(HttpUtility.ParseQueryString(data))
+    End Function
+
     ''' <summary>A value typed on the command line, as a number where it is one.</summary>
     Private Function Typed(text As String) As Object
         Dim i As Integer, l As Long
@@ -337,7 +342,7 @@ Module Program
                 Print(p.ActionBuildUI("", Info(Words(line, 3), ActionData)))
             Case "actionpost"
                 w = Words(line, 4)
-                Dim ret = p.ActionProcessPostUI(HttpUtility.ParseQueryString(If(w.Length > 3, w(3), "")), Info(w, ActionData))
+                Dim ret = p.ActionProcessPostUI(Posted(If(w.Length > 3, w(3), "")), Info(w, ActionData))
                 ActionData(ret.TrigActInfo.UID) = ret.DataOut
                 Dim ti = Info(w, ActionData)
                 Print("configured={0}", p.ActionConfigured(ti))
@@ -353,7 +358,7 @@ Module Program
                 Print(p.TriggerBuildUI("", Info(Words(line, 3), TriggerData)))
             Case "triggerpost"
                 w = Words(line, 4)
-                Dim ret = p.TriggerProcessPostUI(HttpUtility.ParseQueryString(If(w.Length > 3, w(3), "")), Info(w, TriggerData))
+                Dim ret = p.TriggerProcessPostUI(Posted(If(w.Length > 3, w(3), "")), Info(w, TriggerData))
                 TriggerData(ret.TrigActInfo.UID) = ret.DataOut
                 Dim ti = Info(w, TriggerData)
                 Print("configured={0}", p.TriggerConfigured(ti))
