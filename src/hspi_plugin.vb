@@ -67,16 +67,17 @@ Module hspi_plugin
     End Function
 
     Public Function GetLIFXLastSendEvent() As String
-        SyncLock gLIFXLightsLock
-            If gLIFXLights.Count = 0 Then Return ""
-            Return gLIFXLights.Max(Function(l) l._LastSendEvent).ToString
-        End SyncLock
+        Return LatestEvent(Function(l) l._LastSendEvent)
     End Function
 
     Public Function GetLIFXLastReceiveEvent() As String
+        Return LatestEvent(Function(l) l._LastReceiveEvent)
+    End Function
+
+    ''' <summary>The latest of an event over the known lights; empty while there are none.</summary>
+    Private Function LatestEvent(ByVal selector As Func(Of hspi_lifx_light, Date)) As String
         SyncLock gLIFXLightsLock
-            If gLIFXLights.Count = 0 Then Return ""
-            Return gLIFXLights.Max(Function(l) l._LastReceiveEvent).ToString
+            Return If(gLIFXLights.Count = 0, "", gLIFXLights.Max(selector).ToString)
         End SyncLock
     End Function
 #End Region

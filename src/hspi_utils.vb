@@ -8,13 +8,7 @@ Module hspi_utils
     ''' <summary>Registers the plug-in's page with HomeSeer, which then opens it through GetPagePlugin.</summary>
     Public Sub RegisterWebPage(ByVal link As String, ByVal linktext As String, ByVal page_title As String, ByVal Instance As String)
         Try
-            Dim wpd As New WebPageDesc
-            wpd.link = link
-            wpd.linktext = linktext
-            wpd.page_title = page_title
-            wpd.plugInName = "UltraLighting3"
-            wpd.plugInInstance = Instance
-            hs.RegisterLink(wpd)
+            hs.RegisterLink(PageDesc(link, linktext, page_title, "UltraLighting3", Instance))
         Catch ex As Exception
             ProcessError(ex, "RegisterWebPage")
         End Try
@@ -22,16 +16,20 @@ Module hspi_utils
 
     Public Sub RegisterHelpPage(ByVal link As String, ByVal linktext As String, ByVal plugInName As String, ByVal Instance As String)
         Try
-            Dim wpd As New WebPageDesc
-            wpd.link = link
-            wpd.linktext = linktext
-            wpd.page_title = linktext
-            wpd.plugInName = plugInName
-            wpd.plugInInstance = Instance
-            hs.RegisterHelpLink(wpd)
+            hs.RegisterHelpLink(PageDesc(link, linktext, linktext, plugInName, Instance))
         Catch ex As Exception
             ProcessError(ex, "RegisterHelpPage")
         End Try
     End Sub
+
+    Private Function PageDesc(ByVal link As String, ByVal linktext As String, ByVal page_title As String, ByVal plugInName As String, ByVal Instance As String) As WebPageDesc
+        Dim wpd As New WebPageDesc
+        wpd.link = link
+        wpd.linktext = linktext
+        wpd.page_title = page_title
+        wpd.plugInName = plugInName
+        wpd.plugInInstance = Instance
+        Return wpd
+    End Function
 
 End Module

@@ -12,6 +12,7 @@ Public Class RulesTests
         Folder = Path.Combine(Path.GetTempPath, "ul3-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Folder)
         hspi_main.hs = New HomeSeerApplication(Folder)
+        hspi_main.hspi_instance = New HSPI
         hspi_plugin.gLIFXProducts = New hspi_lifx_api().GetLIFXProducts(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "ultralighting3", "LIFX-Products.json"))
     End Sub
 
@@ -68,6 +69,29 @@ Public Class RulesTests
         Assert.AreEqual("2.80", light.HostFirmware)
         Assert.AreEqual(4242UL, light.AckSource)
         Assert.AreEqual("09:00:00:00:00:00", light.MacAddress)
+    End Sub
+
+    Private Shared Function Named(type As LIFXPacketType, name As String) As Byte()
+        Dim payload(55) As Byte
+        Text.Encoding.UTF8.GetBytes(name).CopyTo(payload, If(type = LIFXPacketType.StateLabel, 0, 16))
+        Return Packet(type, 21, 0, payload)
+    End Function
+
+    <Test>
+    Public Sub RenamedLightRenamesItsDeviceOnlyWithDeviceSync()
+        hspi_plugin.ProcessPacket(Packet(LIFXPacketType.StateService, 21, 0, {1, &H7C, &HDD, 0, 0}), From)
+        hspi_plugin.ProcessPacket(Packet(LIFXPacketType.StateVersion, 21, 0, {1, 0, 0, 0, 27, 0, 0, 0, 0, 0, 0, 0}), From)
+        hspi_plugin.ProcessPacket(Named(LIFXPacketType.StateGroup, "Hall"), From)
+        hspi_plugin.ProcessPacket(Named(LIFXPacketType.StateLocation, "Home"), From)
+        hspi_plugin.gDeviceSync = False
+        hspi_plugin.ProcessPacket(Named(LIFXPacketType.StateLabel, "Lamp"), From)
+        Dim dv = hspi_main.hs.GetDeviceByRef(hspi_main.hs.DeviceExistsAddress("21", False))
+        Assert.AreEqual({"Lamp", "LIFX A19", "Hall", "Home"}, {dv.DeviceName, dv.TypeString, dv.DeviceLocation, dv.DeviceLocation2})
+        hspi_plugin.ProcessPacket(Named(LIFXPacketType.StateLabel, "Desk Lamp"), From)
+        Assert.AreEqual("Lamp", dv.DeviceName)
+        hspi_plugin.gDeviceSync = True
+        hspi_plugin.ProcessPacket(Named(LIFXPacketType.StateGroup, "Study"), From)
+        Assert.AreEqual({"Desk Lamp", "Study"}, {dv.DeviceName, dv.DeviceLocation})
     End Sub
 
     <Test>
