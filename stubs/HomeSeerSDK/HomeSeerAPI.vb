@@ -40,7 +40,6 @@ Namespace HomeSeerAPI
             Public evRef As Integer
             Public UID As Integer
             Public TANumber As Integer
-            Public SubTANumber As Integer
             Public DataIn As Byte()
         End Structure
         <Serializable()> Structure strMultiReturn
@@ -49,16 +48,13 @@ Namespace HomeSeerAPI
             Public TrigActInfo As strTrigActInfo
         End Structure
         <Serializable()> Structure PollResultInfo
-            Public Result As Integer
             Public Value As Double
         End Structure
         Enum enumInterfaceStatus
             OK = 0
-            FATAL = 1
         End Enum
         <Serializable()> Structure strInterfaceStatus
             Public intStatus As enumInterfaceStatus
-            Public sStatus As String
         End Structure
 
         ReadOnly Property Name As String
@@ -119,14 +115,10 @@ Namespace HomeSeerAPI
             Public Ref As Integer
             Public ControlValue As Double
             Public ControlType As Enums.CAPIControlType
-            Public Label As String = ""
         End Class
     End Class
 
     <Serializable()> Public Class SearchReturn
-        Public RType As Integer
-        Public RDescription As String
-        Public RValue As String
     End Class
 
     <Serializable()> Public Class WebPageDesc
@@ -140,11 +132,9 @@ Namespace HomeSeerAPI
     Public Class Enums
         Public Enum HSEvent
             VALUE_CHANGE = 1
-            STRING_CHANGE = 2
         End Enum
         Public Enum ConfigDevicePostReturn
-            DoneAndSave = 1
-            DoneAndCancelAndStay = 2
+            DoneAndCancelAndStay = 1
         End Enum
         Public Enum CAPIControlType
             Values = 1
@@ -158,11 +148,9 @@ Namespace HomeSeerAPI
             SHOW_VALUES = 8
             AUTO_VOICE_COMMAND = 16
         End Enum
+        ''' <summary>A root is 2 and its child 4: hspi_devices compares the numbers.</summary>
         Public Enum eRelationship
-            Not_Set = 0
-            Indeterminate = 1
             Parent_Root = 2
-            Standalone = 3
             Child = 4
         End Enum
         Public Enum eCapabilities
