@@ -26,6 +26,7 @@ Public Class HomeSeerApplication
     Private ReadOnly DevicesFile As String
     Private ReadOnly Devices As New SortedDictionary(Of Integer, DeviceClass)
     Private ReadOnly Started As Date = Now
+    Private ReadOnly IniLock As New Object
 
     Public Sub New(appPath As String)
         Me.AppPath = appPath
@@ -74,7 +75,8 @@ Public Class HomeSeerApplication
     End Function
 
     Public Sub DeviceVGP_ClearAll(dvRef As Integer, TrueConfirm As Boolean) Implements IHSApplication.DeviceVGP_ClearAll
-        If TrueConfirm AndAlso GetDevice(dvRef) IsNot Nothing Then GetDevice(dvRef).VGPairs.Clear()
+        Dim dv = GetDevice(dvRef)
+        If TrueConfirm AndAlso dv IsNot Nothing Then dv.VGPairs.Clear()
     End Sub
 
     Public Function DeviceVSP_AddPair(dvRef As Integer, Pair As VSVGPairs.VSPair) As Boolean Implements IHSApplication.DeviceVSP_AddPair
@@ -85,7 +87,8 @@ Public Class HomeSeerApplication
     End Function
 
     Public Sub DeviceVSP_ClearAll(dvRef As Integer, TrueConfirm As Boolean) Implements IHSApplication.DeviceVSP_ClearAll
-        If TrueConfirm AndAlso GetDevice(dvRef) IsNot Nothing Then GetDevice(dvRef).VSPairs.Clear()
+        Dim dv = GetDevice(dvRef)
+        If TrueConfirm AndAlso dv IsNot Nothing Then dv.VSPairs.Clear()
     End Sub
 
     Public Function DeviceValueEx(dvRef As Integer) As Double Implements IHSApplication.DeviceValueEx
@@ -130,7 +133,7 @@ Public Class HomeSeerApplication
     End Function
 
     Public Function GetINISetting(Section As String, Key As String, Optional DefaultValue As String = "", Optional FileName As String = "") As String Implements IHSApplication.GetINISetting
-        SyncLock Links
+        SyncLock IniLock
             Dim ini = ReadIni(FileName)
             If ini.ContainsKey(Section) AndAlso ini(Section).ContainsKey(Key) Then Return ini(Section)(Key)
             Return DefaultValue
@@ -138,7 +141,7 @@ Public Class HomeSeerApplication
     End Function
 
     Public Sub SaveINISetting(Section As String, Key As String, Value As String, FileName As String) Implements IHSApplication.SaveINISetting
-        SyncLock Links
+        SyncLock IniLock
             Dim ini = ReadIni(FileName)
             If Not ini.ContainsKey(Section) Then ini(Section) = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             ini(Section)(Key) = Value

@@ -195,9 +195,7 @@ Namespace HomeSeerAPI
             Public RangeEnd As Double
             Public RangeStatusPrefix As String = ""
             Public RangeStatusSuffix As String = ""
-            Public ReadOnly ControlStatus As ePairStatusControl
             Public Sub New(ControlStatus As ePairStatusControl)
-                Me.ControlStatus = ControlStatus
             End Sub
             Public Overrides Function ToString() As String
                 If PairType = VSVGPairType.Range Then Return String.Format("{0}-{1}={2}#{3}", RangeStart, RangeEnd, RangeStatusPrefix, RangeStatusSuffix)
