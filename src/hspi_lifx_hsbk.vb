@@ -57,9 +57,9 @@ Public Class hspi_lifx_hsbk
 
             ' Degrees are scaled to 0 to 65535, so 120 degrees gives 21845.
             _hue = CType(rgb.GetHue / 360.0 * 65535.0, Single)
-            ' Saturation here is the HSL saturation, while brightness below is the largest
-            ' channel.
-            _saturation = CType(rgb.GetSaturation * 65535, Single)
+            ' Saturation and brightness as HSB has them: the spread of the channels over the largest
+            ' one, and the largest channel.
+            _saturation = CType(If(maxrgb = 0, 0, (maxrgb - minrgb) / maxrgb * 65535), Single)
             _brightness = CType(maxrgb / 255 * 65535, Single)
         Catch ex As Exception
             ' Text that does not parse as a colour gives full-brightness white: no hue, no

@@ -2,12 +2,13 @@ Imports System.Text
 
 ''' <summary>
 ''' One LIFX light on the network: what it last reported and the commands waiting to be sent to it.
-''' Its id is the target of its packets: the MAC address in the low six bytes.
+''' Its id is the target of its packets (the MAC address in the low six bytes) in decimal, as its
+''' HomeSeer device's address is, so the two compare as text.
 ''' </summary>
 Public Class hspi_lifx_light
     Private ReadOnly _commands As New Queue(Of hspi_lifx_command)
 
-    Public ReadOnly Property id As ULong
+    Public ReadOnly Property id As String
     Public Property DeviceIPAddress As String = ""
     Public Property ServiceType As Byte
     Public Property ServicePort As UInteger = 56700
@@ -39,13 +40,13 @@ Public Class hspi_lifx_light
     Public Property _LastReceiveEvent As Date
 
     Public Sub New(ByVal id As ULong)
-        Me.id = id
+        Me.id = id.ToString
         _LastReceiveEvent = Now
     End Sub
 
     Public ReadOnly Property MacAddress As String
         Get
-            Return BitConverter.ToString(BitConverter.GetBytes(id), 0, 6).Replace("-", ":")
+            Return BitConverter.ToString(BitConverter.GetBytes(CULng(id)), 0, 6).Replace("-", ":")
         End Get
     End Property
 

@@ -87,7 +87,7 @@ Module hspi_plugin
     Const POLL_SECONDS As Integer = 5
     ''' <summary>Every this many polls each light is asked for its details as well as its state.</summary>
     Const DETAIL_POLLS As Integer = 12
-    ''' <summary>A light that has sent nothing for this long is offline.</summary>
+    ''' <summary>A light that has sent nothing for this long of polls is offline.</summary>
     Const OFFLINE_SECONDS As Integer = 3 * POLL_SECONDS
 
     Private UDPClient As UdpClient
@@ -150,7 +150,7 @@ Module hspi_plugin
         Dim light As hspi_lifx_light
         Dim bNewLight As Boolean = False
         SyncLock gLIFXLightsLock
-            light = gLIFXLights.Find(Function(l) l.id = target)
+            light = gLIFXLights.Find(Function(l) l.id = target.ToString)
             If light Is Nothing Then
                 If type <> LIFXPacketType.StateService Then Exit Sub
                 light = New hspi_lifx_light(target)
@@ -160,6 +160,11 @@ Module hspi_plugin
         End SyncLock
         light.DeviceIPAddress = remote.Address.ToString
         light.Update(type, source, payload)
+        ' Once the light has said its product, a light with infrared is asked for its level.
+        If type = LIFXPacketType.StateVersion Then
+            Dim lp = gLIFXProducts.products.Find(Function(p) p.pid = light.Product)
+            If lp IsNot Nothing AndAlso lp.features IsNot Nothing AndAlso lp.features.infrared Then light.AddCommand(New hspi_lifx_command(LIFXPacketType.LightGetInfrared, light.id))
+        End If
         If bNewLight Then
             WriteMessage(String.Format("Found LIFX light {0} at {1}:{2}.", light.MacAddress, light.DeviceIPAddress, light.ServicePort), MessageType.Informational)
             QueryLight(light, True)
@@ -173,8 +178,6 @@ Module hspi_plugin
         If bDetails Then
             queries.AddRange({LIFXPacketType.GetLabel, LIFXPacketType.GetVersion, LIFXPacketType.GetGroup, LIFXPacketType.GetLocation,
                               LIFXPacketType.GetHostFirmware, LIFXPacketType.GetWifiInfo, LIFXPacketType.GetInfo})
-            Dim lp = gLIFXProducts.products.Find(Function(p) p.pid = light.Product)
-            If lp IsNot Nothing AndAlso lp.features IsNot Nothing AndAlso lp.features.infrared Then queries.Add(LIFXPacketType.LightGetInfrared)
         End If
         For Each query In queries
             light.AddCommand(New hspi_lifx_command(query, light.id))
@@ -251,23 +254,31 @@ Module hspi_plugin
     ''' </summary>
     Public Sub LIFXDeviceQueue()
         Dim iPoll As Integer = 0
+        ' When the polls began: time in which monitoring was off, and nothing was asked of a light, does not count.
+        Dim dtPollsBegan As Date = Date.MinValue
         Do
             Try
                 If gMonitoring Then
+                    If dtPollsBegan = Date.MinValue Then dtPollsBegan = Now
                     SendPacket(New hspi_lifx_command(LIFXPacketType.GetService, 0).HeaderPacket, gDiscoveryAddress, LIFX_PORT)
                     Dim lights() As hspi_lifx_light
                     SyncLock gLIFXLightsLock
                         lights = gLIFXLights.ToArray
                     End SyncLock
                     For Each light In lights
-                        If light.State = "Online" AndAlso Now.Subtract(light._LastReceiveEvent).TotalSeconds > OFFLINE_SECONDS Then
+                        Dim dtAsked As Date = If(light._LastReceiveEvent > dtPollsBegan, light._LastReceiveEvent, dtPollsBegan)
+                        If light.State = "Online" AndAlso Now.Subtract(dtAsked).TotalSeconds > OFFLINE_SECONDS Then
                             light.State = "Offline"
                             WriteMessage(String.Format("LIFX light {0} is offline.", light.Label), MessageType.Warning)
                             UpdateHomeSeerDevice(light)
                         End If
+                        ' With Synchronize Device Naming on, each detail poll gives the light's names to its device again.
+                        If gDeviceSync AndAlso iPoll Mod DETAIL_POLLS = 0 Then light.DeviceNaming = Nothing
                         QueryLight(light, iPoll Mod DETAIL_POLLS = 0)
                     Next
                     iPoll += 1
+                Else
+                    dtPollsBegan = Date.MinValue
                 End If
             Catch ex As Exception When Not TypeOf ex Is ThreadAbortException
                 ProcessError(ex, "LIFXDeviceQueue")

@@ -5,9 +5,10 @@ Module hspi_utils
         Return strPath.Replace("\", IO.Path.DirectorySeparatorChar)
     End Function
 
-    ''' <summary>Registers the plug-in's page with HomeSeer, which then opens it through GetPagePlugin.</summary>
+    ''' <summary>Registers the plug-in's page with HomeSeer, which then opens it through GetPagePlugin, and its link.</summary>
     Public Sub RegisterWebPage(ByVal link As String, ByVal linktext As String, ByVal page_title As String, ByVal Instance As String)
         Try
+            hs.RegisterPage(link, "UltraLighting3", Instance)
             hs.RegisterLink(PageDesc(link, linktext, page_title, "UltraLighting3", Instance))
         Catch ex As Exception
             ProcessError(ex, "RegisterWebPage")

@@ -20,6 +20,8 @@ Public Class HomeSeerApplication
     Public Plugin As IPlugInAPI
     Public ReadOnly Links As New List(Of WebPageDesc)
     Public ReadOnly HelpLinks As New List(Of WebPageDesc)
+    ''' <summary>The pages whose requests go to the plug-in.</summary>
+    Public ReadOnly Pages As New List(Of String)
     Public ReadOnly Users As New Dictionary(Of String, Integer) From {{"admin", 2}}
     Public LoggedInUser As String = "admin"
     Private ReadOnly AppPath As String
@@ -189,6 +191,11 @@ Public Class HomeSeerApplication
         Return True
     End Function
 
+    Public Function RegisterPage(PageName As String, PlugInName As String, PlugInInstance As String) As String Implements IHSApplication.RegisterPage
+        Pages.Add(PageName)
+        Return ""
+    End Function
+
     Public Sub SaveEventsDevices() Implements IHSApplication.SaveEventsDevices
         SyncLock Devices
             Using fs = File.Create(DevicesFile)
@@ -296,6 +303,13 @@ Module Program
         Return result.ToString
     End Function
 
+    ''' <summary>True for a page the plug-in registered; for any other it says there is no such page.</summary>
+    Private Function Registered(page As String) As Boolean
+        If App.Pages.Contains(page) Then Return True
+        Print("there is no page {0}", page)
+        Return False
+    End Function
+
     Private Sub Run(line As String)
         Dim w = Words(line, 2)
         Dim p = App.Plugin
@@ -321,10 +335,10 @@ Module Program
                 Print("logged in as {0}, rights {1}", w(1), w(2))
             Case "page"
                 w = Words(line, 3)
-                Print(p.GetPagePlugin(w(1), App.LoggedInUser, rights, If(w.Length > 2, w(2), "")))
+                If Registered(w(1)) Then Print(p.GetPagePlugin(w(1), App.LoggedInUser, rights, If(w.Length > 2, w(2), "")))
             Case "post"
                 w = Words(line, 3)
-                Print(p.PostBackProc(w(1), If(w.Length > 2, w(2), ""), App.LoggedInUser, rights))
+                If Registered(w(1)) Then Print(p.PostBackProc(w(1), If(w.Length > 2, w(2), ""), App.LoggedInUser, rights))
             Case "config"
                 Print(p.ConfigDevice(Integer.Parse(w(1)), App.LoggedInUser, rights, False))
             Case "configpost"

@@ -24,6 +24,7 @@ Namespace HomeSeerAPI
         Function NewDeviceRef(Name As String) As Integer
         Function RegisterHelpLink(Desc As WebPageDesc) As Boolean
         Function RegisterLink(Desc As WebPageDesc) As Boolean
+        Function RegisterPage(PageName As String, PlugInName As String, PlugInInstance As String) As String
         Sub SaveEventsDevices()
         Sub SaveINISetting(Section As String, Key As String, Value As String, FileName As String)
         Sub SetDeviceString(dvRef As Integer, Value As String, ResetValue As Boolean)
