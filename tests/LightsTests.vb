@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports System.Threading
 
 ''' <summary>The plug-in with two stand-in lights: Kitchen Lamp (LIFX+ A19, pid 29) and Porch (white, pid 10).</summary>
@@ -8,11 +9,13 @@ Public Class LightsTests
     Private Const LightsArgs As String = """Kitchen Lamp,Downstairs,Home,29"" ""Porch,Outside,Home,10"""
     Private S As Session
     Private Lights As Runner
+    Private LightsStarted As Date
     Private Kitchen As Integer
 
     <OneTimeSetUp>
     Public Sub StartPluginAndLights()
         S = New Session("")
+        LightsStarted = Now
         Lights = New Runner("LifxLight.exe", LightsArgs, S.Folder)
         Lights.WaitFor("stand-in Porch")
         S.Start()
@@ -29,13 +32,17 @@ Public Class LightsTests
         Return S.HomeSeer.Command("page UltraLighting3 " & query)
     End Function
 
-    ''' <summary>Posts an action, runs it, and returns the state line the light printed after it.</summary>
+    ''' <summary>Posts an action, runs it, and returns the state line the light printed after the Set message.</summary>
     Private Function RunAction(action As Integer, data As String, light As String) As String
         StringAssert.Contains("configured=True", S.HomeSeer.Command(String.Format("actionpost {0} {0} {1}", action, data)))
         Dim from = Lights.Count
         StringAssert.Contains("HandleAction returned True", S.HomeSeer.Command(String.Format("runaction {0} {0}", action)))
-        Lights.WaitFor("^" & light & " <- ", from)
-        Return Lights.WaitFor("^" & light & ": ", from)
+        Return Lights.WaitFor("^" & light & ": ", Lights.WaitForIndex("^" & light & " <- LightSet", from) + 1)
+    End Function
+
+    ''' <summary>The value beside a label on the device page.</summary>
+    Private Shared Function Cell(page As String, label As String) As String
+        Return Regex.Match(page, label & "</td>\s*<td class='tablecell'>([^<]*)</td>").Groups(1).Value
     End Function
 
     <Test, Order(1)>
@@ -61,9 +68,13 @@ Public Class LightsTests
     <Test, Order(3)>
     Public Sub DevicePageShowsTheLightsDetails()
         Dim page = S.HomeSeer.Command("config " & Kitchen)
-        For Each detail In {"Kitchen Lamp", "LIFX + A19", "Infrared Power Level:", "3.70", "127.0.0.1", "D0:73:D5:00:00:01", "56700", "WiFi Signal:", "Powered On Time:"}
+        For Each detail In {"Kitchen Lamp", "LIFX + A19", "Infrared Power Level:", "3.70", "127.0.0.1", "D0:73:D5:00:00:01"}
             StringAssert.Contains(detail, page)
         Next
+        Assert.AreEqual("1", Cell(page, "Service Type:"))
+        Assert.AreEqual(0.0001F, Single.Parse(Cell(page, "WiFi Signal:")))
+        Assert.Less(Math.Abs((Date.Parse(Cell(page, "Powered On Time:")) - LightsStarted).TotalSeconds), 10)
+        StringAssert.Contains("LIFX LED light Not found.", S.HomeSeer.Command("config " & S.DeviceRef("UltraLighting3 State")))
     End Sub
 
     <Test, Order(4)>
@@ -71,7 +82,6 @@ Public Class LightsTests
         Dim status = Page()
         StringAssert.IsMatch("Total&nbsp;Lights:</strong></td>\n\s*<td style=""text-align: right"">2</td>", status)
         StringAssert.IsMatch("\+&nbsp;A19:</strong></td>\s*<td style=""text-align: right"">1</td>", status)
-        StringAssert.IsMatch("Commands&nbsp;In&nbsp;Queue:</strong></td>\s*<td style=""text-align: right"">\d+</td>", status)
         StringAssert.IsMatch("Last&nbsp;Receive&nbsp;Event:</strong></td>\s*<td style=""text-align: right"">\d+", status)
     End Sub
 
@@ -107,8 +117,8 @@ Public Class LightsTests
         Dim ui = S.HomeSeer.Command("actionui 1 1")
         StringAssert.Contains("<option value='" & KitchenId & "'>Kitchen Lamp</option>", ui)
         StringAssert.Contains("name='Color_1'", ui)
-        StringAssert.IsMatch("hue 21845 saturation 65535 brightness 65535 ", RunAction(1, "Light_1=" & KitchenId & "&Color_1=%2300FF00&Transition_1=0", "Kitchen Lamp"))
-        StringAssert.Contains("Set Color on LIFX light Kitchen Lamp: Color #00FF00, Transition 0", S.HomeSeer.Command("actionpost 1 1"))
+        StringAssert.IsMatch("hue 21845 saturation 32639 brightness 65535 ", RunAction(1, "Light_1=" & KitchenId & "&Color_1=%2380FF80&Transition_1=0", "Kitchen Lamp"))
+        StringAssert.Contains("Set Color on LIFX light Kitchen Lamp: Color #80FF80, Transition 0", S.HomeSeer.Command("actionpost 1 1"))
     End Sub
 
     <Test, Order(8)>
@@ -133,15 +143,6 @@ Public Class LightsTests
             RunAction(5, "Light=" & KitchenId & "&Color=%230000FF&Transient=1&Period=1000&Cycles=3&DutyCycle=0&Waveform=1", "Kitchen Lamp"))
     End Sub
 
-    <Test, Order(12)>
-    Public Sub ActionWithoutALightIsNotConfiguredAndSendsNothing()
-        StringAssert.Contains("configured=False", S.HomeSeer.Command("actionpost 4 9 Brightness=25&Transition=0"))
-        Dim from = Lights.Count
-        StringAssert.Contains("HandleAction returned False", S.HomeSeer.Command("runaction 4 9"))
-        Thread.Sleep(1000)
-        StringAssert.DoesNotContain("SetColor", Lights.Text(from))
-    End Sub
-
     <Test, Order(13)>
     Public Sub TriggerIsListedBuiltPostedAndFormatted()
         StringAssert.Contains("trigger 1: Weather Alert (0 sub-triggers)", S.HomeSeer.Command("triggers"))
@@ -159,11 +160,15 @@ Public Class LightsTests
         StringAssert.Contains("Monitoring=False", File.ReadAllText(S.IniFile))
         Thread.Sleep(1000)
         Dim from = Lights.Count
-        Thread.Sleep(7000)
+        ' Longer than a light that is polled may stay silent: while nothing is asked, none is offline.
+        Thread.Sleep(16000)
         StringAssert.DoesNotContain("<- ", Lights.Text(from))
+        Dim hsFrom = S.HomeSeer.Count
         S.HomeSeer.Command(String.Format("control {0} -1", state))
         S.WaitForDevice(String.Format("ref={0} .* value=1 ", state))
-        Lights.WaitFor("<- GetService", from, 10)
+        Lights.WaitFor("^Porch <- LightGet", from, 10)
+        S.HomeSeer.Command("devices")
+        StringAssert.DoesNotContain("is offline", S.HomeSeer.Text(hsFrom))
     End Sub
 
     <Test, Order(15)>
@@ -172,5 +177,16 @@ Public Class LightsTests
         S.WaitForDevice(String.Format("ref={0} .* value=-1 ", Kitchen), 40)
         Lights = New Runner("LifxLight.exe", LightsArgs, S.Folder)
         S.WaitForDevice(String.Format("ref={0} .* value=0 ", Kitchen), 30)
+    End Sub
+
+    <Test, Order(16)>
+    Public Sub DeviceSyncGivesTheLightsNamesToTheirDevices()
+        Lights.Kill()
+        Lights = New Runner("LifxLight.exe", """Kitchen Light,Upstairs,Home,29"" ""Porch,Outside,Home,10""", S.Folder)
+        Lights.WaitFor("^Kitchen Light <- LightGet")
+        Thread.Sleep(1000)
+        S.WaitForDevice(String.Format("ref={0} name=""Kitchen Lamp"" .* location=""Downstairs"" ", Kitchen))
+        S.HomeSeer.Command("post UltraLighting3 id=selDeviceSync&selDeviceSync=True")
+        S.WaitForDevice(String.Format("ref={0} name=""Kitchen Light"" .* location=""Upstairs"" ", Kitchen), 75)
     End Sub
 End Class

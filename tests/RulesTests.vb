@@ -2,10 +2,15 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 
-''' <summary>The rules the jobs rest on, run in this process against the stand-in HomeSeer's own class.</summary>
+''' <summary>
+''' The rules the jobs rest on, run in this process against the stand-in HomeSeer's own class. An error
+''' that the plug-in logs during a test fails that test.
+''' </summary>
 <TestFixture, NonParallelizable>
 Public Class RulesTests
     Private Folder As String
+    Private StandardOut As TextWriter
+    Private ReadOnly Log As New StringWriter
 
     <OneTimeSetUp>
     Public Sub UseAStandInHomeSeer()
@@ -13,12 +18,22 @@ Public Class RulesTests
         Directory.CreateDirectory(Folder)
         hspi_main.hs = New HomeSeerApplication(Folder)
         hspi_main.hspi_instance = New HSPI
-        hspi_plugin.gLIFXProducts = New hspi_lifx_api().GetLIFXProducts(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "ultralighting3", "LIFX-Products.json"))
+        hspi_plugin.LIFXAPI = New hspi_lifx_api
+        hspi_plugin.gLIFXProducts = hspi_plugin.LIFXAPI.GetLIFXProducts(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "ultralighting3", "LIFX-Products.json"))
     End Sub
 
     <SetUp>
     Public Sub NoLights()
         hspi_plugin.gLIFXLights.Clear()
+        Log.GetStringBuilder.Clear()
+        StandardOut = Console.Out
+        Console.SetOut(Log)
+    End Sub
+
+    <TearDown>
+    Public Sub NoErrorLogged()
+        Console.SetOut(StandardOut)
+        StringAssert.DoesNotContain("UltraLighting3 Error", Log.ToString)
     End Sub
 
     <OneTimeTearDown>
@@ -45,10 +60,11 @@ Public Class RulesTests
         Assert.AreEqual(0, hspi_plugin.gLIFXLights.Count)
         hspi_plugin.ProcessPacket(Packet(LIFXPacketType.StateService, 7, 0, {1, &H34, &H12, 0, 0}), From)
         Dim light = hspi_plugin.gLIFXLights.Single
-        Assert.AreEqual(7UL, light.id)
+        Assert.AreEqual("7", light.id)
         Assert.AreEqual("127.0.0.2", light.DeviceIPAddress)
         Assert.AreEqual(&H1234UI, light.ServicePort)
         Assert.AreEqual(8, light.CommandCount, "the new light is asked for its state and details")
+        StringAssert.IsMatch("Queue:</strong></td>\s*<td style=""text-align: right"">8</td>", New hspi_webconfig("UltraLighting3").BuildTabStatus)
     End Sub
 
     <Test>
@@ -69,6 +85,7 @@ Public Class RulesTests
         Assert.AreEqual("2.80", light.HostFirmware)
         Assert.AreEqual(4242UL, light.AckSource)
         Assert.AreEqual("09:00:00:00:00:00", light.MacAddress)
+        Assert.AreEqual(9, light.CommandCount, "once its product is known, a light with infrared is asked for its level")
     End Sub
 
     Private Shared Function Named(type As LIFXPacketType, name As String) As Byte()

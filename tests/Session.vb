@@ -42,17 +42,24 @@ Public Class Runner
         End SyncLock
     End Function
 
-    ''' <summary>The first line from index 'from' on that matches, waiting for it; the test fails when none comes.</summary>
-    Public Function WaitFor(pattern As String, Optional from As Integer = 0, Optional seconds As Integer = 30) As String
+    ''' <summary>The index of the first line from index 'from' on that matches, waiting for it; the test fails when none comes.</summary>
+    Public Function WaitForIndex(pattern As String, Optional from As Integer = 0, Optional seconds As Integer = 30) As Integer
         Dim deadline = Now.AddSeconds(seconds)
         Do
             SyncLock Lines
-                Dim found = Lines.Skip(from).FirstOrDefault(Function(l) Regex.IsMatch(l, pattern))
-                If found IsNot Nothing Then Return found
+                Dim found = Lines.FindIndex(from, Function(l) Regex.IsMatch(l, pattern))
+                If found >= 0 Then Return found
             End SyncLock
             If Now > deadline Then Assert.Fail("No line matched {0} in:{1}{2}", pattern, vbLf, Text(from))
             Thread.Sleep(50)
         Loop
+    End Function
+
+    Public Function WaitFor(pattern As String, Optional from As Integer = 0, Optional seconds As Integer = 30) As String
+        Dim found = WaitForIndex(pattern, from, seconds)
+        SyncLock Lines
+            Return Lines(found)
+        End SyncLock
     End Function
 
     ''' <summary>Types a command to the stand-in HomeSeer and returns its answer, up to its prompt.</summary>
@@ -126,6 +133,7 @@ Public Class Session
         HomeSeer.Send("quit")
         Assert.That(HomeSeer.Ended(20), "the stand-in HomeSeer ended")
         Assert.That(Plugin.Ended(20), "the plug-in ended")
+        Plugin.WaitFor("^The plug-in was shut down\.$", 0, 1)
     End Sub
 
     Public Sub Kill()

@@ -35,10 +35,9 @@ Module LifxLight
     Private Sent As UInteger
 
     Private ReadOnly Names As New Dictionary(Of Integer, String) From {
-        {2, "GetService"}, {14, "GetHostFirmware"}, {16, "GetWifiInfo"}, {20, "GetPower"}, {21, "SetPower"},
-        {23, "GetLabel"}, {24, "SetLabel"}, {32, "GetVersion"}, {34, "GetInfo"}, {48, "GetLocation"}, {51, "GetGroup"},
-        {58, "EchoRequest"}, {101, "LightGet"}, {102, "LightSetColor"}, {103, "LightSetWaveform"}, {116, "LightGetPower"},
-        {117, "LightSetPower"}, {120, "LightGetInfrared"}, {122, "LightSetInfrared"}}
+        {2, "GetService"}, {14, "GetHostFirmware"}, {16, "GetWifiInfo"}, {23, "GetLabel"}, {32, "GetVersion"},
+        {34, "GetInfo"}, {48, "GetLocation"}, {51, "GetGroup"}, {101, "LightGet"}, {102, "LightSetColor"},
+        {103, "LightSetWaveform"}, {117, "LightSetPower"}, {120, "LightGetInfrared"}}
     Private ReadOnly Waveforms As String() = {"saw", "sine", "half sine", "triangle", "pulse"}
 
     Sub Main(args As String())
@@ -80,10 +79,11 @@ Module LifxLight
                     replyType = 15 : reply = Concat(New Byte(15) {}, BitConverter.GetBytes(CUInt(3 << 16 Or 70)))
                 Case 16
                     replyType = 17 : reply = Concat(BitConverter.GetBytes(0.0001F), BitConverter.GetBytes(Sent), BitConverter.GetBytes(Received), New Byte(1) {})
-                Case 21, 117
+                Case 23
+                    replyType = 25 : reply = Field(l.Label, 32)
+                Case 117
                     l.Power = BitConverter.ToUInt16(packet, 36)
-                Case 24
-                    l.Label = Text(packet, 36, 32)
+                    If resRequired Then replyType = 118 : reply = BitConverter.GetBytes(l.Power)
                 Case 32
                     replyType = 33 : reply = Concat(BitConverter.GetBytes(1UI), BitConverter.GetBytes(l.Product), BitConverter.GetBytes(0UI))
                 Case 34
@@ -93,8 +93,6 @@ Module LifxLight
                     replyType = 50 : reply = Concat(New Byte(15) {}, Field(l.Location, 32), New Byte(7) {})
                 Case 51
                     replyType = 53 : reply = Concat(New Byte(15) {}, Field(l.Group, 32), New Byte(7) {})
-                Case 58
-                    replyType = 59 : reply = packet.Skip(36).ToArray
                 Case 102
                     l.Hue = BitConverter.ToUInt16(packet, 37)
                     l.Saturation = BitConverter.ToUInt16(packet, 39)
@@ -113,22 +111,16 @@ Module LifxLight
                         l.Brightness = BitConverter.ToUInt16(packet, 42)
                         l.Kelvin = BitConverter.ToUInt16(packet, 44)
                     End If
-                Case 122
-                    l.Infrared = BitConverter.ToUInt16(packet, 36)
+                Case 120
+                    replyType = 121 : reply = BitConverter.GetBytes(l.Infrared)
             End Select
             Select Case type
-                Case 20, 116, 21, 117
-                    If type = 20 OrElse type = 116 OrElse resRequired Then replyType = If(type < 100, 22, 118) : reply = BitConverter.GetBytes(l.Power)
-                Case 23, 24
-                    If type = 23 OrElse resRequired Then replyType = 25 : reply = Field(l.Label, 32)
                 Case 101, 102, 103
                     If type = 101 OrElse resRequired Then
                         replyType = 107
                         reply = Concat(BitConverter.GetBytes(l.Hue), BitConverter.GetBytes(l.Saturation), BitConverter.GetBytes(l.Brightness),
                                        BitConverter.GetBytes(l.Kelvin), New Byte(1) {}, BitConverter.GetBytes(l.Power), Field(l.Label, 32), New Byte(7) {})
                     End If
-                Case 120, 122
-                    If type = 120 OrElse resRequired Then replyType = 121 : reply = BitConverter.GetBytes(l.Infrared)
             End Select
             If ackRequired Then Send(l, packet, 45, New Byte() {}, remote)
             If reply IsNot Nothing Then Send(l, packet, replyType, reply, remote)
@@ -159,9 +151,5 @@ Module LifxLight
         Dim text = Encoding.UTF8.GetBytes(value)
         Array.Copy(text, bytes, Math.Min(size, text.Length))
         Return bytes
-    End Function
-
-    Private Function Text(packet As Byte(), offset As Integer, size As Integer) As String
-        Return Encoding.UTF8.GetString(packet, offset, size).Split(Chr(0))(0)
     End Function
 End Module
