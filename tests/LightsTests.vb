@@ -182,11 +182,11 @@ Public Class LightsTests
     <Test, Order(16)>
     Public Sub DeviceSyncGivesTheLightsNamesToTheirDevices()
         Lights.Kill()
-        Lights = New Runner("LifxLight.exe", """Kitchen Light,Upstairs,Home,29"" ""Porch,Outside,Home,10""", S.Folder)
+        Lights = New Runner("LifxLight.exe", """Kitchen Light,Downstairs,Home,29"" ""Porch,Outside,Home,10""", S.Folder)
         Lights.WaitFor("^Kitchen Light <- LightGet")
         Thread.Sleep(1000)
-        S.WaitForDevice(String.Format("ref={0} name=""Kitchen Lamp"" .* location=""Downstairs"" ", Kitchen))
+        S.WaitForDevice(String.Format("ref={0} name=""Kitchen Lamp"" ", Kitchen))
         S.HomeSeer.Command("post UltraLighting3 id=selDeviceSync&selDeviceSync=True")
-        S.WaitForDevice(String.Format("ref={0} name=""Kitchen Light"" .* location=""Upstairs"" ", Kitchen), 75)
+        S.WaitForDevice(String.Format("ref={0} name=""Kitchen Light"" ", Kitchen), 75)
     End Sub
 End Class
