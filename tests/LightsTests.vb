@@ -167,6 +167,7 @@ Public Class LightsTests
         S.HomeSeer.Command(String.Format("control {0} -1", state))
         S.WaitForDevice(String.Format("ref={0} .* value=1 ", state))
         Lights.WaitFor("^Porch <- LightGet", from, 10)
+        ' HomeSeer's answer comes after any log line that poll wrote.
         S.HomeSeer.Command("devices")
         StringAssert.DoesNotContain("is offline", S.HomeSeer.Text(hsFrom))
     End Sub
