@@ -239,6 +239,7 @@ Public Class HSPI
         Catch ex As Exception
             hspi_logging.ProcessError(ex, "InitIO")
             hspi_plugin.gHSInitialized = False
+            retAs = ex.Message
         End Try
         Return retAs
     End Function
@@ -246,9 +247,9 @@ Public Class HSPI
         Try
             hspi_logging.WriteMessage("Entered ShutdownIO() subroutine.", MessageType.Debug)
             SyncLock (gLIFXLightsLock)
-                If LIFXDeviceThread.IsAlive Then LIFXDeviceThread.Abort()
-                If LIFXCommandThread.IsAlive Then LIFXCommandThread.Abort()
-                If LIFXReceiveThread.IsAlive Then LIFXReceiveThread.Abort()
+                If LIFXDeviceThread?.IsAlive Then LIFXDeviceThread.Abort()
+                If LIFXCommandThread?.IsAlive Then LIFXCommandThread.Abort()
+                If LIFXReceiveThread?.IsAlive Then LIFXReceiveThread.Abort()
                 CloseUDPClient()
                 For Each light In gLIFXLights
                     light.ShutdownIO()
@@ -444,6 +445,7 @@ Public Class HSPI
             stb.AppendLine("</div>")
 
         Catch ex As Exception
+            hspi_logging.ProcessError(ex, "ConfigDevice")
         End Try
 
         stb.Append(Scheduler.PageBuilderAndMenu.clsPageBuilder.DivStart("div_config_device", ""))

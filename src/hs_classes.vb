@@ -14,6 +14,7 @@ Module hs_classes
 		Inherits Dictionary(Of String, Object)
 		Private KeyIndex As Collection
 		Public Sub New()
+			MyBase.New(StringComparer.OrdinalIgnoreCase)
 			Me.KeyIndex = New Collection
 		End Sub
 

@@ -40,7 +40,7 @@ Module hspi_devices
                             dv.MISC_Set(hs, Enums.dvMISC.NO_STATUS_TRIGGER)
                             dv.MISC_Set(hs, Enums.dvMISC.STATUS_ONLY)
                         ElseIf dv.Relationship(hs) = 4 Then
-                            If dv_type = "UltraLighting3-State" Then
+                            If dv_type = "UltraLighting3 State" Then
                                 dv.MISC_Clear(hs, Enums.dvMISC.NO_STATUS_TRIGGER)
                                 dv.MISC_Clear(hs, Enums.dvMISC.STATUS_ONLY)
                                 dv.MISC_Clear(hs, Enums.dvMISC.AUTO_VOICE_COMMAND)
@@ -116,7 +116,7 @@ Module hspi_devices
                 dv_name = "UltraLighting3 State"
                 dv_addr = base_code + "-State"
             Else
-                Throw New Exception($"Unable to create plug-in device for unsupported device name: {dv_type}")
+                Throw New Exception($"Unable to create plug-in device for unsupported device name: {dev_code}")
             End If
 
             ' Looking up by address decides between updating and creating, so the address must

@@ -48,7 +48,8 @@ Public Class hspi_lifx_command
                    Optional ByVal period As UInteger = 0,
                    Optional ByVal cycles As Single = 0,
                    Optional ByVal duty_cycle As Short = 0,
-                   Optional ByVal waveform As Byte = 0)
+                   Optional ByVal waveform As Byte = 0,
+                   Optional ByVal infrared As UShort = 0)
         ' The type string is converted to UShort here, so it must be numeric and within 0 to 65535
         ' or the constructor throws.
         _type = type
@@ -64,6 +65,7 @@ Public Class hspi_lifx_command
         _cycles = cycles
         _duty_cycle = duty_cycle
         _waveform = waveform
+        _infrared = infrared
         _attempts = 0
         ' Source is a random 0 to 32766, drawn from one Random shared by all commands.
         _source = _r.Next(Short.MaxValue)

@@ -323,7 +323,7 @@ Public Class hspi_webconfig
             stb.AppendFormat("  <td class='tablecell'>{0}</td>{1}", jddLogLevel.Build, vbCrLf)
             stb.AppendLine(" </tr>")
 
-            stb.AppendLine("</table")
+            stb.AppendLine("</table>")
             stb.Append(clsPageBuilder.FormEnd)
 
             If Rebuilding Then
@@ -387,6 +387,7 @@ Public Class hspi_webconfig
     Public Overrides Function postBackProc(page As String, data As String, user As String, userRights As Integer) As String
         Try
             WriteMessage("Entered postBackProc() function.", MessageType.Debug)
+            If Not WEBUserIsAuthorized(user, WEBUserRolesAuthorized()) Then Return MyBase.postBackProc(page, data, user, userRights)
 
             Dim parts As Collections.Specialized.NameValueCollection
             parts = System.Web.HttpUtility.ParseQueryString(data)
