@@ -45,4 +45,14 @@ Public Class StartTests
         CollectionAssert.AreEqual(before, after)
         Assert.AreEqual(2, after.Count)
     End Sub
+
+    <Test, Order(4)>
+    Public Sub QuitShutsDownAfterTheDatabaseFailedToOpen()
+        S.Quit()
+        S = New Session("")
+        IO.Directory.CreateDirectory(IO.Path.Combine(S.Folder, "Data", "ultralighting3", "ultralighting3.db3"))
+        S.Start()
+        S.HomeSeer.WaitFor("InitializeMainDatabase raised error")
+        S.Quit()
+    End Sub
 End Class
