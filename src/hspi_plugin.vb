@@ -194,7 +194,7 @@ Module hspi_plugin
         Dim strNaming As String = String.Join("|", light.Label, light.GroupLabel, light.LocationLabel)
         If light.DeviceNaming <> strNaming Then
             hspi_devices.GetHomeSeerDevice("LIFX Lights", "LIFX Lights", "UltraLighting3-LIFX-Root",
-                                           light.Label, light.ProductName, light.Product, light.id.ToString,
+                                           light.Label, light.ProductName, light.Product, light.id,
                                            light.GroupLabel, light.LocationLabel, gDeviceSync)
             light.DeviceNaming = strNaming
         End If
@@ -204,7 +204,7 @@ Module hspi_plugin
         ElseIf light.PowerLevel > 0 Then
             value = Math.Max(1, CInt(Math.Round(light.ColorBrightness / 65535 * 100)))
         End If
-        hspi_devices.SetDeviceValue(light.id.ToString, value.ToString)
+        hspi_devices.SetDeviceValue(light.id, value.ToString)
     End Sub
 
     ''' <summary>Thread: sends each light's waiting commands, one light after another.</summary>
@@ -332,7 +332,7 @@ Module hspi_plugin
 
     Private Function FindLight(ByVal strId As String) As hspi_lifx_light
         SyncLock gLIFXLightsLock
-            Return gLIFXLights.Find(Function(l) l.id.ToString = strId)
+            Return gLIFXLights.Find(Function(l) l.id = strId)
         End SyncLock
     End Function
 
@@ -357,7 +357,7 @@ Module hspi_plugin
                 If strKey = "Light" Then
                     SyncLock gLIFXLightsLock
                         For Each light In gLIFXLights
-                            jqList.AddItem(light.Label, light.id.ToString, act(strKey) = light.id.ToString)
+                            jqList.AddItem(light.Label, light.id, act(strKey) = light.id)
                         Next
                     End SyncLock
                 Else
