@@ -105,19 +105,19 @@ Public Class HSPI
                             If LifxLightFound IsNot Nothing Then
                                 Select Case CI.ControlValue
                                     Case 0
-                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, 0))
+                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, LIFXPowerStates.PowerOff))
                                     Case 1 To 99
                                         LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateColor,
                                                     LifxLightFound.id, 65535, 0, LifxLightFound.ColorHue, LifxLightFound.ColorSaturation, _
                                                     CType(iControlValue / 100 * 65535, UShort), LifxLightFound.ColorKelvin, 0))
-                                        If LifxLightFound.PowerLevel = 0 Then LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, 65535))
+                                        If LifxLightFound.PowerLevel = LIFXPowerStates.PowerOff Then LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, LIFXPowerStates.PowerOn))
                                     Case 100 'set to white
                                         LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateColor, _
                                                                                         LifxLightFound.id, 65535, 0, LifxLightFound.ColorHue, LifxLightFound.ColorSaturation, _
                                                                                         65535, LifxLightFound.ColorKelvin, 0))
-                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, 65535))
+                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, LIFXPowerStates.PowerOn))
                                     Case 101 'on
-                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, 65535))
+                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, LIFXPowerStates.PowerOn))
                                 End Select
                             End If
                         Else
@@ -126,19 +126,19 @@ Public Class HSPI
                             If LifxLightFound IsNot Nothing Then
                                 Select Case CI.ControlValue
                                     Case 0
-                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, 0))
+                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, LIFXPowerStates.PowerOff))
                                     Case 1 To 99
                                         LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateColor, _
                                                     LifxLightFound.id, 65535, 0, LifxLightFound.ColorHue, LifxLightFound.ColorSaturation,
                                                     CType(iControlValue / 100 * 65535, UShort), LifxLightFound.ColorKelvin, 0))
-                                        If LifxLightFound.PowerLevel = 0 Then LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, 65535))
+                                        If LifxLightFound.PowerLevel = LIFXPowerStates.PowerOff Then LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, LIFXPowerStates.PowerOn))
                                     Case 100 'set to white
                                         LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateColor, _
                                                     LifxLightFound.id, 65535, 0, LifxLightFound.ColorHue, LifxLightFound.ColorSaturation,
                                                     65535, LifxLightFound.ColorKelvin, 0))
-                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, 65535))
+                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, LIFXPowerStates.PowerOn))
                                     Case 101 'on
-                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, 65535))
+                                        LifxLightFound.AddCommand(New hspi_lifx_command(hspi_lifx_api.LIFXMessageTypesType.StateLights, LifxLightFound.id, LIFXPowerStates.PowerOn))
                                 End Select
                             End If
                         End If

@@ -36,10 +36,10 @@ Module hspi_devices
 
                         dv_type = dv.Device_Type_String(hs)
 
-                        If dv.Relationship(hs) = 2 Then
+                        If dv.Relationship(hs) = Enums.eRelationship.Parent_Root Then
                             dv.MISC_Set(hs, Enums.dvMISC.NO_STATUS_TRIGGER)
                             dv.MISC_Set(hs, Enums.dvMISC.STATUS_ONLY)
-                        ElseIf dv.Relationship(hs) = 4 Then
+                        ElseIf dv.Relationship(hs) = Enums.eRelationship.Child Then
                             If dv_type = "UltraLighting3 State" Then
                                 dv.MISC_Clear(hs, Enums.dvMISC.NO_STATUS_TRIGGER)
                                 dv.MISC_Clear(hs, Enums.dvMISC.STATUS_ONLY)

@@ -80,27 +80,27 @@ Public Class hspi_lifx_command
             Dim size As UShort = 36
 
             Select Case _type
-                Case 2
+                Case LIFXPacketType.GetService
                     _tagged = 1
-                Case 120
+                Case LIFXPacketType.LightGetInfrared
                     _res_required = 1
-                Case 21
+                Case LIFXPacketType.SetPower
                     _ack_required = 1
                     _res_required = 1
                     size = 38
-                Case 117
+                Case LIFXPacketType.LightSetPower
                     _ack_required = 1
                     _res_required = 1
                     size = 42
-                Case 102
+                Case LIFXPacketType.LightSetColor
                     _ack_required = 1
                     _res_required = 1
                     size = 49
-                Case 103
+                Case LIFXPacketType.LightSetWaveform
                     _ack_required = 1
                     _res_required = 1
                     size = 58
-                Case 122
+                Case LIFXPacketType.LightSetInfrared
                     _ack_required = 1
                     _res_required = 1
                     size = 38
@@ -128,12 +128,12 @@ Public Class hspi_lifx_command
             BitConverter.GetBytes(_reserved_16).CopyTo(packet, 34)
 
             Select Case _type
-                Case 21
+                Case LIFXPacketType.SetPower
                     BitConverter.GetBytes(_level).CopyTo(packet, 36)
-                Case 117
+                Case LIFXPacketType.LightSetPower
                     BitConverter.GetBytes(_level).CopyTo(packet, 36)
                     BitConverter.GetBytes(_duration).CopyTo(packet, 38)
-                Case 102
+                Case LIFXPacketType.LightSetColor
                     ' Single-byte fields are written as two-byte shorts, and the next field
                     ' overwrites the spare byte, so this write order must be kept.
                     BitConverter.GetBytes(CShort(_reserved_8)).CopyTo(packet, 36)
@@ -142,7 +142,7 @@ Public Class hspi_lifx_command
                     BitConverter.GetBytes(_brightness).CopyTo(packet, 41)
                     BitConverter.GetBytes(_kelvin).CopyTo(packet, 43)
                     BitConverter.GetBytes(_duration).CopyTo(packet, 45)
-                Case 103
+                Case LIFXPacketType.LightSetWaveform
                     BitConverter.GetBytes(CShort(_reserved_8)).CopyTo(packet, 36)
                     BitConverter.GetBytes(CShort(_transient)).CopyTo(packet, 37)
                     BitConverter.GetBytes(_hue).CopyTo(packet, 38)
@@ -155,7 +155,7 @@ Public Class hspi_lifx_command
                     ' Waveform written as a short fills bytes 56 and 57, which is why this type
                     ' needs 58 bytes.
                     BitConverter.GetBytes(CShort(_waveform)).CopyTo(packet, 56)
-                Case 122
+                Case LIFXPacketType.LightSetInfrared
                     BitConverter.GetBytes(_infrared).CopyTo(packet, 36)
             End Select
         Catch ex As Exception

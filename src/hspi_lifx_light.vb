@@ -11,7 +11,7 @@ Public Class hspi_lifx_light
     Public ReadOnly Property id As String
     Public Property DeviceIPAddress As String = ""
     Public Property ServiceType As Byte
-    Public Property ServicePort As UInteger = 56700
+    Public Property ServicePort As UInteger = hspi_plugin.LIFX_PORT
     Public Property State As String = "Online"
     ''' <summary>Nothing until the light has said it.</summary>
     Public Property Label As String

@@ -83,7 +83,7 @@ Module hspi_plugin
 #End Region
 
 #Region "LIFX network"
-    Const LIFX_PORT As Integer = 56700
+    Public Const LIFX_PORT As Integer = 56700
     Const POLL_SECONDS As Integer = 5
     ''' <summary>Every this many polls each light is asked for its details as well as its state.</summary>
     Const DETAIL_POLLS As Integer = 12
