@@ -279,8 +279,7 @@ Public Class HSPI
                 Return Nothing
             End If
 
-            Dim result = CI.Invoke(Me, parms)
-            Return result
+            Return CI.Invoke(Me, parms)
 
         Catch ex As Exception
             hspi_logging.ProcessError(ex, "PluginFunction")
@@ -296,8 +295,7 @@ Public Class HSPI
                 Return Nothing
             End If
 
-            Dim result = CI.GetValue(Me, parms)
-            Return result
+            Return CI.GetValue(Me, parms)
 
         Catch ex As Exception
             hspi_logging.ProcessError(ex, "PluginPropertyGet")

@@ -11,7 +11,7 @@ Public Class hspi_device_pairs
 
     Public ReadOnly Property Value As Double
         Get
-            Return _value.ToString
+            Return _value
         End Get
     End Property
 

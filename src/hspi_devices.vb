@@ -522,7 +522,6 @@ Module hspi_devices
                     ' the led_off image.
                     Dim level As Double = 0
                     Do
-                        level.ToString.PadLeft(2, "0")
                         Dim level_start = CInt(level)
                         If (level_start = 0) Then level_start = 1
                         vgp = New VSVGPairs.VGPair
@@ -618,7 +617,6 @@ Module hspi_devices
                     ' 1 so that value 0 keeps the led_off image.
                     Dim level As Double = 0
                     Do
-                        level.ToString.PadLeft(2, "0")
                         Dim level_start = CInt(level)
                         If (level_start = 0) Then level_start = 1
                         vgp = New VSVGPairs.VGPair

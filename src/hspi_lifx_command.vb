@@ -32,7 +32,7 @@ Public Class hspi_lifx_command
 
     Public ReadOnly Property Command As UInteger
         Get
-            Return CInt(_type)
+            Return _type
         End Get
     End Property
 
@@ -168,7 +168,7 @@ Public Class hspi_lifx_command
 
     Public ReadOnly Property Source As ULong
         Get
-            Return CULng(_source)
+            Return _source
         End Get
     End Property
 
