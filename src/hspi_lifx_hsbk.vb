@@ -12,9 +12,9 @@ Public Class hspi_lifx_hsbk
     Public Sub New()
     End Sub
 
-    Public Sub New(ByVal hue As UInt16, ByVal satutation As Single, ByVal brightness As Single)
+    Public Sub New(ByVal hue As UInt16, ByVal saturation As Single, ByVal brightness As Single)
         Me._hue = hue
-        Me._saturation = satutation
+        Me._saturation = saturation
         Me._brightness = brightness
     End Sub
 

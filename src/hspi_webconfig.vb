@@ -43,7 +43,7 @@ Public Class hspi_webconfig
             stb.Append(AddAjaxHandlerPost("id=timer", pageName))
 
             If Not WEBUserIsAuthorized(LoggedInUser, ActiveUserRoles) Then
-                stb.Append(WebUserNotUnauthorized(LoggedInUser))
+                stb.Append(WebUserNotAuthorized(LoggedInUser))
             Else
                 stb.Append(BuildContent)
             End If
@@ -312,8 +312,8 @@ Public Class hspi_webconfig
             Dim dnames = System.Enum.GetNames(GetType(hspi_logging.LogLevel))
 
             For nameIndex = 0 To dnames.Length - 1
-                Dim curentSelected As Boolean = IIf(hspi_logging.gLogLevel = dvals(nameIndex), True, False)
-                jddLogLevel.AddItem(dnames(nameIndex), dvals(nameIndex), curentSelected)
+                Dim currentSelected As Boolean = (hspi_logging.gLogLevel = dvals(nameIndex))
+                jddLogLevel.AddItem(dnames(nameIndex), dvals(nameIndex), currentSelected)
             Next
             ' Use an Auto Post Back or Ajax Call to update this option on PostBack
             jddLogLevel.autoPostBack = True
@@ -485,7 +485,7 @@ Public Class hspi_webconfig
         Return MyBase.postBackProc(page, data, user, userRights)
     End Function
 
-    Private Function WebUserNotUnauthorized(ByVal LoggedInUser As String) As String
+    Private Function WebUserNotAuthorized(ByVal LoggedInUser As String) As String
         Try
             Dim stb As New StringBuilder
 
@@ -509,7 +509,7 @@ Public Class hspi_webconfig
 
             Return stb.ToString
         Catch ex As Exception
-            ProcessError(ex, "WebUserNotUnauthorized")
+            ProcessError(ex, "WebUserNotAuthorized")
             Return "error - " & Err.Description
         End Try
     End Function
