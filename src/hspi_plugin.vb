@@ -150,7 +150,7 @@ Module hspi_plugin
         Dim light As hspi_lifx_light
         Dim bNewLight As Boolean = False
         SyncLock gLIFXLightsLock
-            light = gLIFXLights.Find(Function(l) l.id = target.ToString)
+            light = FindLight(target.ToString)
             If light Is Nothing Then
                 If type <> LIFXPacketType.StateService Then Exit Sub
                 light = New hspi_lifx_light(target)
